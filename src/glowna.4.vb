@@ -1,0 +1,77 @@
+Imports WindowsApplication1.Helper
+Imports Microsoft.Office.Interop.Word
+Imports WindowsApplication1.Format_daty
+Imports System.Data.SqlClient
+Imports System.Net.Mail
+Imports MySql.Data.MySqlClient
+
+Partial Public Class glowna
+    Inherits System.Windows.Forms.Form
+
+
+    Function nalezy(ByVal co, ByVal gdzie) '= sprawdznie, czy wyraz "Co" występuje gdziekolwiek w stringu "gdzie"
+        Dim i As Integer
+        For i = 1 To Len(gdzie) - Len(co) + 1
+            If co = Mid(gdzie, i, Len(co)) Then
+                Return True
+            End If
+        Next i
+        Return False
+    End Function
+    Dim comport As String
+    Dim s As String
+
+
+
+
+
+    Function rs_init()
+
+        '-------------PARAMETRY INICJALIZACYJNE-------------------------------------  
+        comport = param.Read("Rozne", "Comport", "")
+        If Len(comport) = 0 Then
+            comport = "COM1"
+        End If
+
+
+        port = New System.IO.Ports.SerialPort(comport, 9600, System.IO.Ports.Parity.None, 8, System.IO.Ports.StopBits.One)
+
+
+    End Function
+
+
+    Function Zalatw_paragon_posnet()
+
+        '------------------wystawiania Paragonu-----------------------
+        'Otwarcie paragonu; rejestracja sprzedaży; zakończenie paragonu
+        s = Chr(2) + "trinit" + Chr(9) + "bm0" + Chr(9) + "#"
+        s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
+        'nb-nr paragonu
+        'na-nazwa sklepu
+        'ni-numer nip
+        'pd-data wystawienia
+        'pt-rodzaj płatności (np.Gotowka)
+        s = Chr(2) + "trfvinit" + Chr(9) + "nb654654" + Chr(9) + "naSKLEP" + Chr(9) + "ni7341001001" + Chr(9) + "pd01.01.2014" + Chr(9) + "ptGotowka" + Chr(9) + "#"
+        s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
+        Send_string(s)
+        'na-nazwa
+        'vt(1..17)-VAT
+        'pr-cena w groszach
+        'il-ilość w groszach => w SI do trzech miejsc po przecinku
+        s = Chr(2) + "trline" + Chr(9) + "naMaslo 82%" + Chr(9) + "vt1" + Chr(9) + "pr900" + Chr(9) + "il1,000" + Chr(9) + "#"
+        s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
+        Send_string(s)
+        'ty-typ płatności;
+        'wa-wartość w groszach; musi sie zgadzac z wartoscia paragonu
+        'do wydać gotówką - rozpoczęcie transakcji reszta
+        s = Chr(2) + "trpayment" + Chr(9) + "ty0" + Chr(9) + "wa900" + Chr(9) + "re0" + Chr(9) + "#"
+        s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
+
+        s = Chr(2) + "trend" + Chr(9) + "to900" + Chr(9) + "#"
+        s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
+        Send_string(s)
+
+
+    End Function
+
+End Class
