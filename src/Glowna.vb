@@ -150,6 +150,13 @@ Partial Public Class glowna
     Private Sub glowna_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         CheckForIllegalCrossThreadCalls = False
+        config = New Ini(IO.Path.Combine(Application.StartupPath, "config.ini"))
+        param = New Ini(IO.Path.Combine(Application.StartupPath, "param.ini"))
+        conn = New MySqlConnection
+        myCommand = New MySqlCommand
+        klucz_szyfrujacy = "Etiuda-wydruki"
+        opis = ""
+        JakWysylacDoDrukarki = param.Read("Strona2", "JakWysylacDoDrukarki", "")
 
     End Sub
 

@@ -19,7 +19,9 @@ Partial Public Class glowna
     Public s_z As String
     Public userid As String
     Private tryb As String
-    Declare Sub Sleep Lib "kernel32" Alias "Sleep" (ByVal dwMilliseconds As Long)
+    Sub Sleep(ByVal dwMilliseconds As Long)
+        System.Threading.Thread.Sleep(dwMilliseconds)
+    End Sub
     Public kolor1 As String
     Public kolor2 As String
     Public kolor3 As String
@@ -82,9 +84,9 @@ Partial Public Class glowna
             End If
 
             ' jesli nie istnieje to katalog z paragonami
-            If Not System.IO.Directory.Exists("paragony\arch") Then
+            If Not System.IO.Directory.Exists("paragony/arch") Then
                 ' To utworzy go
-                System.IO.Directory.CreateDirectory("paragony\arch")
+                System.IO.Directory.CreateDirectory("paragony/arch")
             End If
 
 
@@ -174,9 +176,9 @@ Partial Public Class glowna
             'odczytywanie plików z katalogi df_txt
             If System.IO.Directory.Exists("df_txt") Then
 
-                If Not System.IO.Directory.Exists("df_txt\arch") Then
+                If Not System.IO.Directory.Exists("df_txt/arch") Then
                     ' To utworzy go
-                    System.IO.Directory.CreateDirectory("df_txt\arch")
+                    System.IO.Directory.CreateDirectory("df_txt/arch")
                 End If
 
                 '########################################################

@@ -40,6 +40,21 @@ Partial Public Class glowna
     End Function
 
 
+    ''' <summary>
+    ''' Prints the document held on the form: the header, one line per grid row, then the closing and
+    ''' the payment of M_wplaca against the sum of the line values.
+    ''' </summary>
+    Function Zalatw_paragon()
+        Dim suma As Double = 0
+        Header(1)
+        For r As Integer = 0 To DataGridView1.RowCount - 1
+            Dim wiersz As DataGridViewRow = DataGridView1.Rows(r)
+            DF_wiersz(r + 1, wiersz.Cells(2).Value, Convert.ToDouble(wiersz.Cells(3).Value), Fun_ptu(wiersz.Cells("podatek0").Value), Convert.ToDouble(wiersz.Cells(4).Value), Convert.ToDouble(wiersz.Cells(6).Value))
+            suma = suma + Convert.ToDouble(wiersz.Cells(6).Value)
+        Next
+        zatwierdz(M_wplaca, suma)
+    End Function
+
     Function Zalatw_paragon_posnet()
 
         '------------------wystawiania Paragonu-----------------------
