@@ -121,8 +121,8 @@ Partial Public Class glowna
                 sql = "select tow_gram,tow_jm from " & rok & miesiac & "_as where mag=@mag and indeks=@indeks ;"
                 myCommand.CommandText = sql
                 myCommand.Parameters.Clear()
-                myCommand.Parameters.AddWithValue("@mag", format_utf(DataGridView1.Rows(i).Cells(0).Value))
-                myCommand.Parameters.AddWithValue("@indeks", format_utf(DataGridView1.Rows(i).Cells(1).Value))
+                myCommand.Parameters.AddWithValue("@mag", format_utf(DataGridView1.Rows(DF_lp - 1).Cells(0).Value))
+                myCommand.Parameters.AddWithValue("@indeks", format_utf(DataGridView1.Rows(DF_lp - 1).Cells(1).Value))
 
                 myReader = myCommand.ExecuteReader()
 

@@ -1,0 +1,130 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Takes the fiscal printer's part on 127.0.0.1: keeps what every connection sends, one string a
+''' connection, and answers ENQ with the status byte set in Stan.
+''' </summary>
+Public Class Drukarka
+    Implements IDisposable
+    Public ReadOnly Ramki As New List(Of String)
+    Public Stan As Byte = &H68
+    Private ReadOnly sluchacz As New TcpListener(IPAddress.Loopback, 0)
+
+    Public Sub New()
+        sluchacz.Start()
+        sluchacz.BeginAcceptTcpClient(AddressOf Przyjmij, Nothing)
+    End Sub
+
+    Public ReadOnly Property Port As Integer
+        Get
+            Return CType(sluchacz.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
+    Private Sub Przyjmij(ByVal wynik As IAsyncResult)
+        Dim klient As TcpClient
+        Try
+            klient = sluchacz.EndAcceptTcpClient(wynik)
+            sluchacz.BeginAcceptTcpClient(AddressOf Przyjmij, Nothing)
+        Catch
+            Return
+        End Try
+        Using klient
+            Dim strumien As NetworkStream = klient.GetStream()
+            Dim bufor(4095) As Byte, dane As New Text.StringBuilder, n As Integer
+            Do
+                n = strumien.Read(bufor, 0, bufor.Length)
+                dane.Append(Text.Encoding.GetEncoding(28591).GetString(bufor, 0, n))
+                If dane.ToString() = Chr(5) Then strumien.Write({Stan}, 0, 1)
+            Loop While n > 0
+            SyncLock Ramki
+                Ramki.Add(dane.ToString())
+            End SyncLock
+        End Using
+    End Sub
+
+    Public Function Kopia() As List(Of String)
+        SyncLock Ramki
+            Return New List(Of String)(Ramki)
+        End SyncLock
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        sluchacz.Stop()
+    End Sub
+End Class
+
+''' <summary>
+''' Starts the program's main window as the program does, in the folder it runs from (under the test
+''' host that is Application.StartupPath), with the settings shipped in src/ and the changes asked for.
+''' </summary>
+Public Module Pomocnik
+    Public ReadOnly Folder As String = Application.StartupPath
+    Private ReadOnly Zrodlo As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ''' <summary>tryb: "df_txt", "paragony" or "". zmiany: key, value, key, value ... of param.ini.</summary>
+    Public Function Uruchom(ByVal tryb As String, ByVal drukarka As Drukarka, ParamArray zmiany() As String) As glowna
+        Przygotuj(tryb, drukarka, zmiany)
+        Return Pokaz(New glowna)
+    End Function
+
+    Public Sub Przygotuj(ByVal tryb As String, ByVal drukarka As Drukarka, ParamArray zmiany() As String)
+        Environment.CurrentDirectory = Folder
+        For Each katalog As String In {"df_txt", "paragony"}
+            If IO.Directory.Exists(katalog) Then IO.Directory.Delete(katalog, True)
+        Next
+        For Each plik As String In {"multi_sd.dll", "SD_NIP.TXT"}
+            IO.File.Delete(plik)
+        Next
+        If tryb = "df_txt" Then IO.Directory.CreateDirectory("df_txt")
+        If tryb = "paragony" Then IO.File.WriteAllText("multi_sd.dll", "")
+        IO.File.Copy(IO.Path.Combine(Zrodlo, "config.ini"), "config.ini", True)
+        Ustaw(Regex.Replace(IO.File.ReadAllText(IO.Path.Combine(Zrodlo, "param.ini")), "fiskalna_port=\d+", "fiskalna_port=" & drukarka.Port), zmiany)
+    End Sub
+
+    ''' <summary>Writes param.ini from tekst with the given keys set to the given values.</summary>
+    Public Sub Ustaw(ByVal tekst As String, ParamArray zmiany() As String)
+        For k As Integer = 0 To zmiany.Length - 1 Step 2
+            tekst = Regex.Replace(tekst, "(?m)^" & zmiany(k) & "=.*$", zmiany(k) & "=" & zmiany(k + 1))
+        Next
+        IO.File.WriteAllText("param.ini", tekst)
+    End Sub
+
+    Public Function Pokaz(ByVal okno As glowna) As glowna
+        okno.Show()
+        Assert.True(Czekaj(Function() okno.Label10.Text <> ""), "the window did not start")
+        Return okno
+    End Function
+
+    ''' <summary>Lets the window work until warunek holds; False after sekundy.</summary>
+    Public Function Czekaj(ByVal warunek As Func(Of Boolean), Optional ByVal sekundy As Integer = 15) As Boolean
+        Dim koniec As Date = Now.AddSeconds(sekundy)
+        Do Until warunek()
+            If Now > koniec Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>Stops the polling loop and closes the window.</summary>
+    Public Sub Zamknij(ByVal okno As glowna)
+        okno.zastopuj_petle = True
+        Czekaj(Function() Not okno.BackgroundWorker1.IsBusy)
+        okno.Close()
+        okno.Dispose()
+    End Sub
+
+    ''' <summary>A line of spaces with each text put at its 1-based column: kolumna, tekst, kolumna, tekst ...</summary>
+    Public Function Linia(ParamArray pola() As Object) As String
+        Dim wynik As New Text.StringBuilder(New String(" "c, 230))
+        For k As Integer = 0 To pola.Length - 1 Step 2
+            wynik.Remove(pola(k) - 1, Len(pola(k + 1))).Insert(pola(k) - 1, pola(k + 1))
+        Next
+        Return wynik.ToString().TrimEnd()
+    End Function
+End Module
