@@ -83,11 +83,14 @@ Public Module Pomocnik
         If tryb = "df_txt" Then IO.Directory.CreateDirectory("df_txt")
         If tryb = "paragony" Then IO.File.WriteAllText("multi_sd.dll", "")
         IO.File.Copy(IO.Path.Combine(Zrodlo, "config.ini"), "config.ini", True)
-        Ustaw(Regex.Replace(IO.File.ReadAllText(IO.Path.Combine(Zrodlo, "param.ini")), "fiskalna_port=\d+", "fiskalna_port=" & drukarka.Port), zmiany)
+        IO.File.Copy(IO.Path.Combine(Zrodlo, "param.ini"), "param.ini", True)
+        Ustaw("fiskalna_port", drukarka.Port)
+        Ustaw(zmiany)
     End Sub
 
-    ''' <summary>Writes param.ini from tekst with the given keys set to the given values.</summary>
-    Public Sub Ustaw(ByVal tekst As String, ParamArray zmiany() As String)
+    ''' <summary>Sets keys of param.ini to values: key, value, key, value ...</summary>
+    Public Sub Ustaw(ParamArray zmiany() As String)
+        Dim tekst As String = IO.File.ReadAllText("param.ini")
         For k As Integer = 0 To zmiany.Length - 1 Step 2
             tekst = Regex.Replace(tekst, "(?m)^" & zmiany(k) & "=.*$", zmiany(k) & "=" & zmiany(k + 1))
         Next
@@ -118,6 +121,20 @@ Public Module Pomocnik
         okno.Close()
         okno.Dispose()
     End Sub
+
+    ''' <summary>The frame without its checksum and its end, once the checksum is found right.</summary>
+    Public Function Tresc(ByVal ramka As String) As String
+        Dim posnet As Boolean = ramka.StartsWith(Chr(2))
+        Dim wynik As String = ramka.Substring(0, ramka.Length - If(posnet, 5, 4))
+        Assert.Equal(If(posnet, drukarka_fiskalna.Checksum_posnet(wynik) & Chr(3), drukarka_fiskalna.Checksum(wynik) & Chr(27) & "\"), ramka.Substring(wynik.Length))
+        Return wynik
+    End Function
+
+    ''' <summary>Waits until the printer has taken n connections and returns what they sent.</summary>
+    Public Function Ramki(ByVal drukarka As Drukarka, ByVal n As Integer) As List(Of String)
+        Assert.True(Czekaj(Function() drukarka.Kopia().Count >= n), "the printer got " & drukarka.Kopia().Count & " of " & n)
+        Return drukarka.Kopia()
+    End Function
 
     ''' <summary>A line of spaces with each text put at its 1-based column: kolumna, tekst, kolumna, tekst ...</summary>
     Public Function Linia(ParamArray pola() As Object) As String
