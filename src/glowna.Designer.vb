@@ -97,7 +97,7 @@ Partial Class glowna
         Me.DataGridView1.Size = New System.Drawing.Size(400, 100)
         Me.DataGridView1.Name = "DataGridView1"
         '
-        'Labels: the clock, the captions and the values beside them
+        'Labels: the clock, the captions and the values beside them, of fixed size (the polling loop sets them from its own thread)
         '
         Dim etykiety() As System.Windows.Forms.Label = {Me.Label1, Me.Label2, Me.Label5, Me.Label4, Me.Label6, Me.Label7, Me.Label8, Me.Label9, Me.Label10, Me.Label11}
         Dim nazwy_etykiet() As String = {"Label1", "Label2", "Label5", "Label4", "Label6", "Label7", "Label8", "Label9", "Label10", "Label11"}
@@ -105,12 +105,11 @@ Partial Class glowna
         For k As Integer = 0 To etykiety.Length - 1
             etykiety(k).Name = nazwy_etykiet(k)
             etykiety(k).Location = New System.Drawing.Point(miejsca(2 * k), miejsca(2 * k + 1))
-            etykiety(k).AutoSize = True
+            etykiety(k).Size = New System.Drawing.Size(If(miejsca(2 * k) = 12, 85, 140), 20)
         Next
         Me.Label5.Text = "Katalog:"
         Me.Label6.Text = "Drukarka:"
         Me.Label9.Text = "Stan:"
-        Me.Label11.AutoSize = False
         Me.Label11.Size = New System.Drawing.Size(400, 40)
         '
         'Buttons
