@@ -66,13 +66,24 @@ Public Module Pomocnik
     Public ReadOnly Folder As String = Application.StartupPath
     Private ReadOnly Zrodlo As String = AppDomain.CurrentDomain.BaseDirectory
 
-    ''' <summary>tryb: "df_txt", "paragony" or "". zmiany: key, value, key, value ... of param.ini.</summary>
-    Public Function Uruchom(ByVal tryb As String, ByVal drukarka As Drukarka, ParamArray zmiany() As String) As glowna
-        Przygotuj(tryb, drukarka, zmiany)
+    ''' <summary>Runs test on a window started in mode tryb ("df_txt", "paragony" or ""), then closes it.</summary>
+    Public Sub W_oknie(ByVal tryb As String, ByVal test As Action(Of glowna, Drukarka))
+        Using drukarka As New Drukarka
+            Dim okno As glowna = Uruchom(tryb, drukarka)
+            Try
+                test(okno, drukarka)
+            Finally
+                Zamknij(okno)
+            End Try
+        End Using
+    End Sub
+
+    Public Function Uruchom(ByVal tryb As String, ByVal drukarka As Drukarka) As glowna
+        Przygotuj(tryb, drukarka)
         Return Pokaz(New glowna)
     End Function
 
-    Public Sub Przygotuj(ByVal tryb As String, ByVal drukarka As Drukarka, ParamArray zmiany() As String)
+    Public Sub Przygotuj(ByVal tryb As String, ByVal drukarka As Drukarka)
         Environment.CurrentDirectory = Folder
         For Each katalog As String In {"df_txt", "paragony"}
             If IO.Directory.Exists(katalog) Then IO.Directory.Delete(katalog, True)
@@ -85,7 +96,6 @@ Public Module Pomocnik
         IO.File.Copy(IO.Path.Combine(Zrodlo, "config.ini"), "config.ini", True)
         IO.File.Copy(IO.Path.Combine(Zrodlo, "param.ini"), "param.ini", True)
         Ustaw("fiskalna_port", drukarka.Port)
-        Ustaw(zmiany)
     End Sub
 
     ''' <summary>Sets keys of param.ini to values: key, value, key, value ...</summary>

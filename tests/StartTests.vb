@@ -70,14 +70,9 @@ Public Class StartTests
 
     <Fact>
     Sub Without_either_folder_the_program_stays_stopped()
-        Using drukarka As New Drukarka
-            Dim okno As glowna = Uruchom("", drukarka)
-            Try
-                Assert.Equal("zatrzymany", okno.Label10.Text)
-                Assert.False(okno.BackgroundWorker1.IsBusy)
-            Finally
-                Zamknij(okno)
-            End Try
-        End Using
+        W_oknie("", Sub(okno, drukarka)
+            Assert.Equal("zatrzymany", okno.Label10.Text)
+            Assert.False(okno.BackgroundWorker1.IsBusy)
+        End Sub)
     End Sub
 End Class
