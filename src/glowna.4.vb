@@ -49,8 +49,9 @@ Partial Public Class glowna
         Header(1)
         For r As Integer = 0 To DataGridView1.RowCount - 1
             Dim wiersz As DataGridViewRow = DataGridView1.Rows(r)
-            DF_wiersz(r + 1, wiersz.Cells(2).Value, Convert.ToDouble(wiersz.Cells(3).Value), Fun_ptu(wiersz.Cells("podatek0").Value), Convert.ToDouble(wiersz.Cells(4).Value), Convert.ToDouble(wiersz.Cells(6).Value))
-            suma = suma + Convert.ToDouble(wiersz.Cells(6).Value)
+            Dim wartosc As Double = Convert.ToDouble(wiersz.Cells(6).Value)
+            DF_wiersz(r + 1, wiersz.Cells(2).Value, Convert.ToDouble(wiersz.Cells(3).Value), Fun_ptu(wiersz.Cells("podatek0").Value), Convert.ToDouble(wiersz.Cells(4).Value), wartosc)
+            suma = suma + wartosc
         Next
         zatwierdz(M_wplaca, suma)
     End Function
