@@ -60,31 +60,35 @@ End Class
 
 ''' <summary>
 ''' Starts the program's main window as the program does, in the folder it runs from (under the test
-''' host that is Application.StartupPath), with the settings shipped in src/ and the changes asked for.
+''' host that is Application.StartupPath), with the settings shipped in src/ and a printer in the test.
 ''' </summary>
 Public Module Pomocnik
-    Public ReadOnly Folder As String = Application.StartupPath
     Private ReadOnly Zrodlo As String = AppDomain.CurrentDomain.BaseDirectory
 
-    ''' <summary>Runs test on a window started in mode tryb ("df_txt", "paragony" or ""), then closes it.</summary>
-    Public Sub W_oknie(ByVal tryb As String, ByVal test As Action(Of glowna, Drukarka))
+    ''' <summary>
+    ''' Runs test on a window started in mode tryb ("df_txt", "paragony" or "") after przed, then
+    ''' stops its polling loop and closes it.
+    ''' </summary>
+    Public Sub W_oknie(ByVal tryb As String, ByVal test As Action(Of glowna, Drukarka), Optional ByVal przed As Action = Nothing)
         Using drukarka As New Drukarka
-            Dim okno As glowna = Uruchom(tryb, drukarka)
+            Przygotuj(tryb, drukarka)
+            If przed IsNot Nothing Then przed()
+            Dim okno As New glowna
             Try
+                okno.Show()
+                Assert.True(Czekaj(Function() okno.Label10.Text <> ""), "the window did not start")
                 test(okno, drukarka)
             Finally
-                Zamknij(okno)
+                okno.zastopuj_petle = True
+                Czekaj(Function() Not okno.BackgroundWorker1.IsBusy)
+                okno.Close()
+                okno.Dispose()
             End Try
         End Using
     End Sub
 
-    Public Function Uruchom(ByVal tryb As String, ByVal drukarka As Drukarka) As glowna
-        Przygotuj(tryb, drukarka)
-        Return Pokaz(New glowna)
-    End Function
-
-    Public Sub Przygotuj(ByVal tryb As String, ByVal drukarka As Drukarka)
-        Environment.CurrentDirectory = Folder
+    Private Sub Przygotuj(ByVal tryb As String, ByVal drukarka As Drukarka)
+        Environment.CurrentDirectory = Application.StartupPath
         For Each katalog As String In {"df_txt", "paragony"}
             If IO.Directory.Exists(katalog) Then IO.Directory.Delete(katalog, True)
         Next
@@ -98,24 +102,14 @@ Public Module Pomocnik
         Ustaw("fiskalna_port", drukarka.Port)
     End Sub
 
-    ''' <summary>Sets keys of param.ini to values: key, value, key, value ...</summary>
-    Public Sub Ustaw(ParamArray zmiany() As String)
-        Dim tekst As String = IO.File.ReadAllText("param.ini")
-        For k As Integer = 0 To zmiany.Length - 1 Step 2
-            tekst = Regex.Replace(tekst, "(?m)^" & zmiany(k) & "=.*$", zmiany(k) & "=" & zmiany(k + 1))
-        Next
-        IO.File.WriteAllText("param.ini", tekst)
+    ''' <summary>Sets a key of param.ini.</summary>
+    Public Sub Ustaw(ByVal klucz As String, ByVal wartosc As String)
+        IO.File.WriteAllText("param.ini", Regex.Replace(IO.File.ReadAllText("param.ini"), "(?m)^" & klucz & "=.*$", klucz & "=" & wartosc))
     End Sub
 
-    Public Function Pokaz(ByVal okno As glowna) As glowna
-        okno.Show()
-        Assert.True(Czekaj(Function() okno.Label10.Text <> ""), "the window did not start")
-        Return okno
-    End Function
-
-    ''' <summary>Lets the window work until warunek holds; False after sekundy.</summary>
-    Public Function Czekaj(ByVal warunek As Func(Of Boolean), Optional ByVal sekundy As Integer = 15) As Boolean
-        Dim koniec As Date = Now.AddSeconds(sekundy)
+    ''' <summary>Lets the window work until warunek holds; False after 15 seconds.</summary>
+    Public Function Czekaj(ByVal warunek As Func(Of Boolean)) As Boolean
+        Dim koniec As Date = Now.AddSeconds(15)
         Do Until warunek()
             If Now > koniec Then Return False
             Application.DoEvents()
@@ -123,14 +117,6 @@ Public Module Pomocnik
         Loop
         Return True
     End Function
-
-    ''' <summary>Stops the polling loop and closes the window.</summary>
-    Public Sub Zamknij(ByVal okno As glowna)
-        okno.zastopuj_petle = True
-        Czekaj(Function() Not okno.BackgroundWorker1.IsBusy)
-        okno.Close()
-        okno.Dispose()
-    End Sub
 
     ''' <summary>The frame without its checksum and its end, once the checksum is found right.</summary>
     Public Function Tresc(ByVal ramka As String) As String
