@@ -15,11 +15,12 @@ Public Class Ini
         Dim biezaca As String = ""
         For Each linia As String In IO.File.ReadAllLines(sciezka)
             linia = Trim(linia)
+            Dim rownasie As Integer = InStr(linia, "=")
             If linia.StartsWith("[") And linia.EndsWith("]") Then
                 biezaca = Trim(Mid(linia, 2, Len(linia) - 2))
-            ElseIf InStr(linia, "=") > 0 And String.Compare(biezaca, Trim(sekcja), True) = 0 Then
-                If String.Compare(Trim(Mid(linia, 1, InStr(linia, "=") - 1)), Trim(klucz), True) = 0 Then
-                    Return Trim(Mid(linia, InStr(linia, "=") + 1))
+            ElseIf rownasie > 0 And String.Compare(biezaca, Trim(sekcja), True) = 0 Then
+                If String.Compare(Trim(Mid(linia, 1, rownasie - 1)), Trim(klucz), True) = 0 Then
+                    Return Trim(Mid(linia, rownasie + 1))
                 End If
             End If
         Next
