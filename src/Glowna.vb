@@ -129,6 +129,7 @@ Partial Public Class glowna
     End Sub
 
     Private Sub UruchomToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UruchomToolStripMenuItem.Click
+        Button1.PerformClick()
     End Sub
 
 

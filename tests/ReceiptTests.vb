@@ -52,14 +52,16 @@ Public Class ReceiptTests
     End Sub
 
     <Fact>
-    Sub The_buttons_stop_and_start_the_loop_ask_the_status_and_cancel()
+    Sub The_buttons_and_the_menu_stop_and_start_the_loop_ask_the_status_and_cancel()
         W_oknie("df_txt", Sub(okno, drukarka)
-            okno.Button2.PerformClick()
-            Assert.True(Czekaj(Function() Not okno.BackgroundWorker1.IsBusy))
-            Assert.Equal("zatrzymany", okno.Label10.Text)
-            okno.Button1.PerformClick()
-            Assert.True(okno.BackgroundWorker1.IsBusy)
-            Assert.True(Czekaj(Function() okno.Label10.Text = "bezczynny"))
+            For Each uruchom As Action In New Action() {AddressOf okno.Button1.PerformClick, AddressOf okno.UruchomToolStripMenuItem.PerformClick}
+                okno.Button2.PerformClick()
+                Assert.True(Czekaj(Function() Not okno.BackgroundWorker1.IsBusy))
+                Assert.Equal("zatrzymany", okno.Label10.Text)
+                uruchom()
+                Assert.True(okno.BackgroundWorker1.IsBusy)
+                Assert.True(Czekaj(Function() okno.Label10.Text = "bezczynny"))
+            Next
             drukarka.Stan = &H6D
             okno.Button3.PerformClick()
             Assert.Equal("01101101", okno.Label11.Text)

@@ -43,6 +43,7 @@ Public Class StartTests
             Assert.Equal("zatrzymany", okno.Label10.Text)
             Assert.Equal("Błąd połączenia z bazą", okno.Label11.Text)
             Assert.False(okno.Button1.Enabled Or okno.Button2.Enabled Or okno.Button3.Enabled Or okno.Button4.Enabled)
+            okno.UruchomToolStripMenuItem.PerformClick()
             Assert.False(okno.BackgroundWorker1.IsBusy)
         End Sub, Sub()
                      IO.File.WriteAllText("config.ini", IO.File.ReadAllText("config.ini").Replace("haslo=", "haslo=00"))
