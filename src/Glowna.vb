@@ -122,6 +122,7 @@ Partial Public Class glowna
 
     End Function
     Protected Overrides Sub OnResize(ByVal e As EventArgs)
+        MyBase.OnResize(e)
     End Sub
 
 

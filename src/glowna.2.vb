@@ -460,13 +460,13 @@ Partial Public Class glowna
                             myCommand.CommandText = sql
                             myCommand.Parameters.Clear()
                             myCommand.Parameters.AddWithValue("@rd", rd_tmp)
-                            opis = CStr(myCommand.ExecuteScalar)
+                            opis = Convert.ToString(myCommand.ExecuteScalar)
                             myCommand.Parameters.Clear()
 
                         Else
                             myCommand.Parameters.Clear()
 
-                            System.IO.File.Copy(di.ToString & "\" & nazwaplikuodczyt, di.ToString & "\arch\" & nazwaplikuodczyt, True)
+                            If File.Exists(di.ToString & "\" & nazwaplikuodczyt) Then System.IO.File.Copy(di.ToString & "\" & nazwaplikuodczyt, di.ToString & "\arch\" & nazwaplikuodczyt, True)
                             File.Delete(di.ToString & "\" & nazwaplikuodczyt)
 
 

@@ -217,9 +217,8 @@ Partial Public Class glowna
                             sql = "select opis from " & rok & miesiac & "_slow where rd=@rd limit 1 ;"
 
                             myCommand.CommandText = sql
-                            ' ExecuteScalar gives Nothing when no row matches, so opis can be
-                            ' Nothing afterwards.
-                            opis = myCommand.ExecuteScalar()
+                            ' With no row, or a NULL opis, opis becomes "".
+                            opis = Convert.ToString(myCommand.ExecuteScalar())
                             myCommand.Parameters.Clear()
 
                             ' jesli nie to kasuje bledny plik (brak bazy)

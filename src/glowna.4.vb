@@ -82,6 +82,7 @@ Partial Public Class glowna
         'do wydać gotówką - rozpoczęcie transakcji reszta
         s = Chr(2) + "trpayment" + Chr(9) + "ty0" + Chr(9) + "wa900" + Chr(9) + "re0" + Chr(9) + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
+        Send_string(s)
 
         s = Chr(2) + "trend" + Chr(9) + "to900" + Chr(9) + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)

@@ -98,16 +98,16 @@ Partial Public Class glowna
         Else
             s0 = s4
             If JakWysylacDoDrukarki = "1" Then
-                ' Names of at most 22 chars plus 20 spaces always reach 30, so Mid returns exactly
+                ' Names of at most 22 chars plus 30 spaces always reach 30, so Mid returns exactly
                 ' 30 chars in layout 1.
-                s0 = Mid(s0 & Space(20), 1, 30)
+                s0 = Mid(s0 & Space(30), 1, 30)
             End If
             If JakWysylacDoDrukarki = "2" Then
-                s0 = Mid(s0 & Space(20), 1, 28) + " " + DF_ptu
+                s0 = Mid(s0 & Space(30), 1, 28) + " " + DF_ptu
             End If
             If JakWysylacDoDrukarki = "3" Then
                 Dim j As String = Convert.ToString(ptu_to_int(DF_ptu))
-                s0 = "[" & j & "]" & " " & Mid(s0 & Space(20), 1, 27 - Len(j))
+                s0 = "[" & j & "]" & " " & Mid(s0 & Space(30), 1, 27 - Len(j))
             End If
         End If
         DF_nazwa = s0
@@ -126,14 +126,16 @@ Partial Public Class glowna
 
                 myReader = myCommand.ExecuteReader()
 
-                myReader.Read()
-                prz = Convert.ToDouble(myReader.GetValue(myReader.GetOrdinal("tow_gram")))
-                jm = Convert.ToString(myReader.GetValue(myReader.GetOrdinal("tow_jm")))
+                If myReader.Read() Then
+                    prz = Convert.ToDouble(myReader.GetValue(myReader.GetOrdinal("tow_gram")))
+                    jm = Convert.ToString(myReader.GetValue(myReader.GetOrdinal("tow_jm")))
+                End If
                 myReader.Close()
                 myCommand.Parameters.Clear()
             End If
 
-            ' prz stays 0 when the connection is closed, so no unit price is added.
+            ' prz stays 0 when the connection is closed or no stock row matches, so no unit price
+            ' is added.
             If prz > 0 And DF_cena > 0 Then
 
                 ' Price per unit is the price divided by tow_gram, e.g. 25.00 / 2 gives "12.50
@@ -170,7 +172,7 @@ Partial Public Class glowna
 
             ' Whole quantities are sent without decimals, right-aligned in 11 chars. Others use
             ' three or two decimals, depending on WPoluIloscDziesietne.
-            s2 = s2 + IIf(DF_ilosc = Convert.ToInt16(DF_ilosc), Space(11 - Len(Convert.ToString(Convert.ToInt16(DF_ilosc)))) & Convert.ToString(Convert.ToInt16(DF_ilosc)), IIf(param.Read("Strona1", "WPoluIloscDziesietne", "") = "3", Space(11 - Len(format_liczby(Format(DF_ilosc, "0.000")))) + format_liczby(Format(DF_ilosc, "0.000")), Space(11 - Len(format_liczby(Format(DF_ilosc, "0.000")))) + format_liczby(Format(DF_ilosc, "0.00"))))
+            s2 = s2 + IIf(DF_ilosc = Convert.ToInt16(DF_ilosc), Space(11 - Len(Convert.ToString(Convert.ToInt16(DF_ilosc)))) & Convert.ToString(Convert.ToInt16(DF_ilosc)), IIf(param.Read("Strona1", "WPoluIloscDziesietne", "") = "3", Space(11 - Len(format_liczby(Format(DF_ilosc, "0.000")))) + format_liczby(Format(DF_ilosc, "0.000")), Space(11 - Len(format_liczby(Format(DF_ilosc, "0.00")))) + format_liczby(Format(DF_ilosc, "0.00"))))
 
             s2 = s2 + Chr(13) + DF_ptu + "/"
             ' The unit price is right-aligned in a 10-char field.
@@ -245,8 +247,8 @@ Partial Public Class glowna
         s = s & Trim(przecinek_na_kropka(Format(0, "0.00"))) & "/"
         If Z3 = "G" Then
             s = s & LTrim(przecinek_na_kropka(Format(DF_wplata, "0.00"))) & "/"
-            If DF_wplata - DF_total - DF_rabat > 0 Then
-                s = s & Trim(przecinek_na_kropka(Format(DF_wplata - DF_total - DF_rabat, "0.00"))) & "/"
+            If DF_wplata - (DF_total - DF_rabat) > 0 Then
+                s = s & Trim(przecinek_na_kropka(Format(DF_wplata - (DF_total - DF_rabat), "0.00"))) & "/" & "0" & "/"
             Else
                 s = s & "0" & "/" & "0" & "/"
             End If

@@ -28,7 +28,7 @@ Partial Public Class glowna
         If conn.State <> ConnectionState.Closed Then
             sql = "select concat(nodb,nodb1,nodb2) from firma ;"
             myCommand.CommandText = sql
-            firma_nazwa = myCommand.ExecuteScalar
+            firma_nazwa = Convert.ToString(myCommand.ExecuteScalar)
         End If
 
         If Not (nalezy("[FISK]", opis.ToUpper)) And param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "") = "POSNET" Then

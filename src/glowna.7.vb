@@ -26,26 +26,27 @@ Partial Public Class glowna
 
         Try
             If Len(drukarka_fiskalna.fiskalna_ip) > 0 And Len(drukarka_fiskalna.fiskalna_port) > 0 Then
-                Dim client As New System.Net.Sockets.TcpClient
-                client.Connect(drukarka_fiskalna.fiskalna_ip, drukarka_fiskalna.fiskalna_port)
-                stream = client.GetStream
-                Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(s)
-                stream.Write(sendBytes, 0, sendBytes.Length)
-                Sleep(300)
-                Dim numOfBytesToRead As Integer = client.ReceiveBufferSize
-                ' VB array bounds are inclusive, so this buffer holds one byte more than
-                ' requested. Only the first received character is used below.
-                Dim bufferData As Byte() = New Byte(numOfBytesToRead) {}
-                stream.ReadTimeout = 500
-                stream.Read(bufferData, 0, numOfBytesToRead)
-                inqury = Encoding.ASCII.GetString(bufferData, 0, numOfBytesToRead)
-                ' Asc takes the first character only, and Convert.ToString(..., 2) drops leading
-                ' zeros. For example, 5 becomes "101".
-                inqury = Convert.ToString(Asc(inqury), 2)
-                ' Left-pads to 8 characters, so "101" becomes "00000101".
-                inqury = Mid("00000000", 1, 8 - Len(inqury)) + inqury
-                client.Close()
-                Sleep(100)
+                Using client As New System.Net.Sockets.TcpClient
+                    client.Connect(drukarka_fiskalna.fiskalna_ip, drukarka_fiskalna.fiskalna_port)
+                    stream = client.GetStream
+                    Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(s)
+                    stream.Write(sendBytes, 0, sendBytes.Length)
+                    Sleep(300)
+                    Dim numOfBytesToRead As Integer = client.ReceiveBufferSize
+                    ' VB array bounds are inclusive, so this buffer holds one byte more than
+                    ' requested. Only the first received character is used below.
+                    Dim bufferData As Byte() = New Byte(numOfBytesToRead) {}
+                    stream.ReadTimeout = 500
+                    stream.Read(bufferData, 0, numOfBytesToRead)
+                    inqury = Encoding.ASCII.GetString(bufferData, 0, numOfBytesToRead)
+                    ' Asc takes the first character only, and Convert.ToString(..., 2) drops leading
+                    ' zeros. For example, 5 becomes "101".
+                    inqury = Convert.ToString(Asc(inqury), 2)
+                    ' Left-pads to 8 characters, so "101" becomes "00000101".
+                    inqury = Mid("00000000", 1, 8 - Len(inqury)) + inqury
+                    client.Close()
+                    Sleep(100)
+                End Using
             Else
                 ' The port is left open here so the reply can be read below.
                 port.Open()
@@ -274,7 +275,7 @@ Partial Public Class glowna
             ' Kaucja_PM never sends it.
             If byl_towar Then
                 s = ""
-                s = Chr(27) + "P0$h83" + Chr(13) + "\"
+                s = Chr(27) + "P0$h83" + Chr(13) + Chr(27) + "\"
                 Send_string(s)
             End If
 
@@ -312,18 +313,18 @@ Partial Public Class glowna
 
         If Len(drukarka_fiskalna.fiskalna_ip) > 0 And Len(drukarka_fiskalna.fiskalna_port) > 0 Then
             Dim client As New System.Net.Sockets.TcpClient
-            client.Connect(drukarka_fiskalna.fiskalna_ip, drukarka_fiskalna.fiskalna_port)
-
-
-            Dim stream As System.Net.Sockets.NetworkStream = client.GetStream
-            Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(s)
             Try
+                client.Connect(drukarka_fiskalna.fiskalna_ip, drukarka_fiskalna.fiskalna_port)
+
+
+                Dim stream As System.Net.Sockets.NetworkStream = client.GetStream
+                Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(s)
                 stream.Write(sendBytes, 0, sendBytes.Length)
-                client.Close()
             Catch ex As Exception
                 Label11.Visible = True
                 Label11.Text = ex.Message
             End Try
+            client.Close()
             ' Gives the printer 200 ms after each TCP message before the next connection.
             Sleep(200)
         Else
@@ -355,20 +356,21 @@ Partial Public Class glowna
         If port.IsOpen = True Then port.Close()
         Try
             If Len(drukarka_fiskalna.fiskalna_ip) > 0 And Len(drukarka_fiskalna.fiskalna_port) > 0 Then
-                Dim client As New System.Net.Sockets.TcpClient
-                client.Connect(drukarka_fiskalna.fiskalna_ip, drukarka_fiskalna.fiskalna_port)
-                Dim stream As System.Net.Sockets.NetworkStream = client.GetStream
-                Dim numOfBytesToRead As Integer = client.ReceiveBufferSize
-                Dim bufferData As [Byte]() = New [Byte](numOfBytesToRead) {}
-                stream.ReadTimeout = 500
-                stream.Read(bufferData, 0, numOfBytesToRead)
+                Using client As New System.Net.Sockets.TcpClient
+                    client.Connect(drukarka_fiskalna.fiskalna_ip, drukarka_fiskalna.fiskalna_port)
+                    Dim stream As System.Net.Sockets.NetworkStream = client.GetStream
+                    Dim numOfBytesToRead As Integer = client.ReceiveBufferSize
+                    Dim bufferData As [Byte]() = New [Byte](numOfBytesToRead) {}
+                    stream.ReadTimeout = 500
+                    stream.Read(bufferData, 0, numOfBytesToRead)
 
-                inqury = Encoding.ASCII.GetString(bufferData, 0, numOfBytesToRead)
-                inqury = Convert.ToString(Asc(inqury), 2)
+                    inqury = Encoding.ASCII.GetString(bufferData, 0, numOfBytesToRead)
+                    inqury = Convert.ToString(Asc(inqury), 2)
 
-                inqury = Mid("00000000", 1, 8 - Len(inqury)) + inqury
-                client.Close()
-                Sleep(100)
+                    inqury = Mid("00000000", 1, 8 - Len(inqury)) + inqury
+                    client.Close()
+                    Sleep(100)
+                End Using
             Else
 
                 port.Open()

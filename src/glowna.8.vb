@@ -101,7 +101,7 @@ Partial Public Class glowna
                 myCommand.CommandText = sql
                 myCommand.Parameters.Clear()
                 myCommand.Parameters.AddWithValue("@rd", Me.ComboBox1.Text)
-                zwrot9 = myCommand.ExecuteScalar
+                zwrot9 = Convert.ToString(myCommand.ExecuteScalar)
                 myCommand.Parameters.Clear()
             End If
             If nalezy("PROBLEM", zwrot9) Then

@@ -75,6 +75,18 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Sub Thermal_closing_frames_give_the_change_of_the_discounted_total_and_end_with_ESC_backslash()
+        W_oknie("df_txt", Sub(okno, drukarka)
+            okno.ComboBox2.Text = "G"
+            okno.zzzatwierdz(50, 24, 4)
+            okno.Kaucja(True, 2.5, True)
+            Dim r As List(Of String) = Ramki(drukarka, 2)
+            Assert.EndsWith(vbCr & "20.00/0/0.00/50.00/30.00/0/0/0/", Tresc(r(0)))
+            Assert.Equal(Chr(27) & "P0$h83" & vbCr & Chr(27) & "\", r(1))
+        End Sub)
+    End Sub
+
+    <Fact>
     Sub Header_adds_the_tax_id_line_only_with_SD_NIP_TXT()
         W_oknie("df_txt", Sub(okno, drukarka)
             okno.TextBox11.Text = "PL 526-104-08-28"
@@ -96,7 +108,7 @@ Public Class RulesTests
             okno.DataGridView1.Rows.Add("1", "1001")
             okno.DataGridView1.Rows.Add("1", "1002")
             okno.DF_wiersz(2, "Mleko", 1, "A", 3.2, 3.2)
-            Assert.StartsWith(Chr(27) & "P2$lMleko" & Space(10) & " 3,20 ZL/l" & vbCr, Tresc(Ramki(drukarka, 1)(0)))
+            Assert.StartsWith(Chr(27) & "P2$lMleko" & Space(15) & " 3,20 ZL/l" & vbCr, Tresc(Ramki(drukarka, 1)(0)))
         End Sub)
     End Sub
 End Class
