@@ -1,5 +1,5 @@
 Imports MySql.Data.MySqlClient
-Imports System.io.Ports
+Imports System.IO.Ports
 Imports System.Text
 
 Partial Public Class glowna

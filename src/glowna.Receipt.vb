@@ -1,8 +1,4 @@
 Imports WindowsApplication1.Helper
-Imports Microsoft.Office.Interop.Word
-Imports WindowsApplication1.Format_daty
-Imports System.Data.SqlClient
-Imports System.Net.Mail
 Imports MySql.Data.MySqlClient
 
 Partial Public Class glowna
