@@ -5,8 +5,6 @@ Imports MySql.Data.MySqlClient
 
 Imports System.Drawing.Printing
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
     ''' <summary>
     ''' Closes the receipt. The printer protocol comes from the JakaJestNazwaDrukarkiFiskalnej
     ''' setting, and the branch depends on whether opis contains "[FISK]". ComboBox2 picks the

@@ -1,7 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class glowna
-    Inherits System.Windows.Forms.Form
-
     Private components As System.ComponentModel.IContainer
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
     Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip

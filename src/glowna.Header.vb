@@ -1,7 +1,5 @@
 Imports MySql.Data.MySqlClient
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
     Public nazwisko As String
 
     ''' <summary>

@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.IO.Ports
 Imports MySql.Data.MySqlClient
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
     Public M_nr_kasy As String
 
     ''' <summary>

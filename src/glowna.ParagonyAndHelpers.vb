@@ -1,8 +1,6 @@
 Imports MySql.Data.MySqlClient
 Imports System.IO
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
     Public Function szukaj_paragonow()
         ' This polls until zastopuj_petle is set. That flag is checked only at the top of each
         ' pass.

@@ -3,8 +3,6 @@ Imports System.IO.Ports
 Imports System.Text
 
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
     ''' <summary>
     ''' Sends ENQ and returns the printer's status byte as an 8-character bit string, most
     ''' significant bit first, for example 40 gives "00101000". It returns an empty string if the

@@ -2,9 +2,6 @@ Imports WindowsApplication1.Helper
 Imports MySql.Data.MySqlClient
 
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
-
     Function nalezy(ByVal co, ByVal gdzie) '= sprawdznie, czy wyraz "Co" występuje gdziekolwiek w stringu "gdzie"
         Dim i As Integer
         For i = 1 To Len(gdzie) - Len(co) + 1

@@ -2,8 +2,6 @@ Imports System.IO
 Imports MySql.Data.MySqlClient
 
 Partial Public Class glowna
-    Inherits System.Windows.Forms.Form
-
     Public myReader As MySqlDataReader
     ''' <summary>
     ''' This is the payment amount from the trailer line. It is reset to 0 for every file.
