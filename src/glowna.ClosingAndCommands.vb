@@ -34,30 +34,30 @@ Partial Public Class glowna
             If ComboBox2.Text <> "G" And ComboBox2.Text <> "B" Then
                 ' POSNET amounts are sent in whole grosze with no separator, so 12.34 is sent as
                 ' "wa1234".
-                s = Chr(2) + "trpayment" + Chr(9) + "ty2" + Chr(9) + "wa" + Format(DF_total * 100, "0") + Chr(9) + "re0" + Chr(9) + "#"
+                s = Chr(2) + "trpayment" + vbTab + "ty2" + vbTab + "wa" + Format(DF_total * 100, "0") + vbTab + "re0" + vbTab + "#"
                 ' The checksum covers the whole frame from STX through "#", so ETX must be
                 ' appended only after it.
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
                 ' One feN field is added for each sd_nrd file that exists.
-                s = Chr(2) + "trend" + Chr(9) + "to" + Format(DF_total * 100, "0") + Chr(9) + "fp" + Format(DF_total * 100, "0") + Chr(9) + IIf(File.Exists("sd_nrd.dll") = True, "feN" + Chr(9), "") + IIf(File.Exists("sd_nrd.txt") = True, "feN" + Chr(9), "") + "#"
+                s = Chr(2) + "trend" + vbTab + "to" + Format(DF_total * 100, "0") + vbTab + "fp" + Format(DF_total * 100, "0") + vbTab + IIf(File.Exists("sd_nrd.dll") = True, "feN" + vbTab, "") + IIf(File.Exists("sd_nrd.txt") = True, "feN" + vbTab, "") + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
             ElseIf DF_wplata - DF_total <> 0 Then
-                s = Chr(2) + "trpayment" + Chr(9) + "ty0" + Chr(9) + "wa" + Format(DF_wplata * 100, "0") + Chr(9) + "re0" + Chr(9) + "#"
+                s = Chr(2) + "trpayment" + vbTab + "ty0" + vbTab + "wa" + Format(DF_wplata * 100, "0") + vbTab + "re0" + vbTab + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
-                s = Chr(2) + "trpayment" + Chr(9) + "ty0" + Chr(9) + "wa" + Format((DF_wplata - DF_total) * 100, "0") + Chr(9) + "re1" + Chr(9) + "#"
+                s = Chr(2) + "trpayment" + vbTab + "ty0" + vbTab + "wa" + Format((DF_wplata - DF_total) * 100, "0") + vbTab + "re1" + vbTab + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
-                s = Chr(2) + "trend" + Chr(9) + "to" + Format(DF_total * 100, "0") + Chr(9) + "re" + Format((DF_wplata - DF_total) * 100, "0") + Chr(9) + "fp" + Format(DF_wplata * 100, "0") + Chr(9) + IIf(File.Exists("sd_nrd.dll") = True, "feN" + Chr(9), "") + IIf(File.Exists("sd_nrd.txt") = True, "feN" + Chr(9), "") + "#"
+                s = Chr(2) + "trend" + vbTab + "to" + Format(DF_total * 100, "0") + vbTab + "re" + Format((DF_wplata - DF_total) * 100, "0") + vbTab + "fp" + Format(DF_wplata * 100, "0") + vbTab + IIf(File.Exists("sd_nrd.dll") = True, "feN" + vbTab, "") + IIf(File.Exists("sd_nrd.txt") = True, "feN" + vbTab, "") + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
             Else
-                s = Chr(2) + "trpayment" + Chr(9) + "ty0" + Chr(9) + "wa" + Format(DF_total * 100, "0") + Chr(9) + "re0" + Chr(9) + "#"
+                s = Chr(2) + "trpayment" + vbTab + "ty0" + vbTab + "wa" + Format(DF_total * 100, "0") + vbTab + "re0" + vbTab + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
-                s = Chr(2) + "trend" + Chr(9) + "to" + Format(DF_total * 100, "0") + Chr(9) + "fp" + Format(DF_total * 100, "0") + Chr(9) + IIf(File.Exists("sd_nrd.dll") = True, "feN" + Chr(9), "") + IIf(File.Exists("sd_nrd.txt") = True, "feN" + Chr(9), "") + "#"
+                s = Chr(2) + "trend" + vbTab + "to" + Format(DF_total * 100, "0") + vbTab + "fp" + Format(DF_total * 100, "0") + vbTab + IIf(File.Exists("sd_nrd.dll") = True, "feN" + vbTab, "") + IIf(File.Exists("sd_nrd.txt") = True, "feN" + vbTab, "") + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
             End If
@@ -66,17 +66,17 @@ Partial Public Class glowna
             ' TextBox0 text joined by "-".
             If File.Exists("sd_nrd.dll") = True Or File.Exists("sd_nrd.txt") = True Then
                 sciezka = New FileInfo("sd_nrd.dll")
-                s = Chr(&H2) + "trftrln" + Chr(9) + "id" + "0" + Chr(9) + "na" + Trim(D_nazwa) + "-" + Trim(D_reszta) + Chr(9) + "#"
+                s = Chr(2) + "trftrln" + vbTab + "id" + "0" + vbTab + "na" + Trim(D_nazwa) + "-" + Trim(D_reszta) + vbTab + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
-                s = Chr(&H2) + "trftrend" + Chr(9) + "#"
+                s = Chr(2) + "trftrend" + vbTab + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
             End If
 
         ElseIf (nalezy("[FISK]", opis.ToUpper)) And param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "") = "POSNET" Then
             ' The [FISK] POSNET path sends only the total, with no payment lines.
-            s = Chr(2) + "trend" + Chr(9) + "to" + Format(DF_total * 100, "0") + Chr(9) + "#"
+            s = Chr(2) + "trend" + vbTab + "to" + Format(DF_total * 100, "0") + vbTab + "#"
             s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
             Send_string(s)
         Else
@@ -96,7 +96,7 @@ Partial Public Class glowna
                 End If
             End If
             If (nalezy("DORSAREN", firma_nazwa.ToUpper) Or nalezy("DALRINEX", firma_nazwa.ToUpper)) Then
-                s = Chr(27) + "P" + "1" + ";" + "0" + "$" + "e" + "0" + "1" + "A" + Chr(13)
+                s = Chr(27) + "P" + "1" + ";" + "0" + "$" + "e" + "0" + "1" + "A" + vbCr
             ElseIf File.Exists("sd_nrd.dll") = True Or File.Exists("sd_nrd.txt") = True Then
                 info2 = New FileInfo("sd_nrd.dll")
                 tekst = RTrim(D_nazwa) + LTrim(D_reszta)
@@ -107,20 +107,20 @@ Partial Public Class glowna
                 ' characters and gets both prefixes.
                 Select Case dlugosc - 1
                     Case 0 To 5
-                        s = Chr(27) + "P" + "1" + "$" + "e" + M_nr_kasy + userid + RTrim(D_nazwa) + LTrim(D_reszta) + Chr(13)
+                        s = Chr(27) + "P" + "1" + "$" + "e" + M_nr_kasy + userid + RTrim(D_nazwa) + LTrim(D_reszta) + vbCr
                     Case 6
-                        s = Chr(27) + "P" + "1" + "$" + "e" + M_nr_kasy + RTrim(D_nazwa) + LTrim(D_reszta) + Chr(13)
+                        s = Chr(27) + "P" + "1" + "$" + "e" + M_nr_kasy + RTrim(D_nazwa) + LTrim(D_reszta) + vbCr
                     Case 7
-                        s = Chr(27) + "P" + "1" + "$" + "e" + RTrim(D_nazwa) + LTrim(D_reszta) + Chr(13)
+                        s = Chr(27) + "P" + "1" + "$" + "e" + RTrim(D_nazwa) + LTrim(D_reszta) + vbCr
                     Case Else
-                        s = Chr(27) + "P" + "1" + "$" + "e" + LTrim(D_reszta) + Chr(13)
+                        s = Chr(27) + "P" + "1" + "$" + "e" + LTrim(D_reszta) + vbCr
                         tekst = LTrim(D_reszta)
                 End Select
                 ' For types other than G and B, the header is discarded and a new frame is built
                 ' from tekst. The function then returns False.
                 If ComboBox2.Text <> "G" And ComboBox2.Text <> "B" Then
-                    s = Chr(27) + "P" + "0;0;0;0;0;1;0;0;0;0;0" + "$" + "x" + tekst + Chr(13) + Chr(13) + Chr(13) + Chr(13) + Chr(13) + Chr(13)
-                    s = s + Chr(13) + Chr(13) + Chr(13)
+                    s = Chr(27) + "P" + "0;0;0;0;0;1;0;0;0;0;0" + "$" + "x" + tekst + vbCr + vbCr + vbCr + vbCr + vbCr + vbCr
+                    s = s + vbCr + vbCr + vbCr
                     s = s + przecinek_na_kropka(Format(DF_total, "0.00")) + "/"
                     s = s + "0" + "/" + "0" + "/"
                     s = s + przecinek_na_kropka(Format(DF_total, "0.00")) + "/"
@@ -131,7 +131,7 @@ Partial Public Class glowna
                     Exit Function
                 End If
             Else
-                s = Chr(27) + "P" + "1" + ";" + "0" + ";" + "0" + "$" + "e" + M_nr_kasy + " " + userid + Chr(13)
+                s = Chr(27) + "P" + "1" + ";" + "0" + ";" + "0" + "$" + "e" + M_nr_kasy + " " + userid + vbCr
             End If
             ' Each amount is right-aligned in 10 characters, so "42.30" gets 5 leading spaces. An
             ' amount text longer than 10 characters makes Space throw.
@@ -161,9 +161,9 @@ Partial Public Class glowna
             pozycje = False
         End If
         If DF_wplata > 0 Then
-            s = Chr(27) + "P" + "0;0;0;0;" + IIf(pozycje, "1;0", "0;1") + ";0;0;1;0;0" + "$" + "x" + tekst + Chr(13) + Chr(13) + Chr(13) + Chr(13) + Chr(13) + Chr(13)
+            s = Chr(27) + "P" + "0;0;0;0;" + IIf(pozycje, "1;0", "0;1") + ";0;0;1;0;0" + "$" + "x" + tekst + vbCr + vbCr + vbCr + vbCr + vbCr + vbCr
 
-            s = s + Chr(13) + Chr(13) + Chr(13)
+            s = s + vbCr + vbCr + vbCr
             s = s + przecinek_na_kropka(Format(DF_total, "0.00")) + "/" + "0" + "/" + IIf(pozycje, "", "0/")
             ' The second amount is total plus deposit plus change. For example, 10.00 + 2.00 + 0
             ' gives "12.00".
@@ -174,8 +174,8 @@ Partial Public Class glowna
             s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
             Send_string(s)
         Else
-            s = Chr(27) + "P" + "0;0;0;0;" + IIf(pozycje, "1;0", "0;1") + ";0;0;0;1;0" + "$" + "x" + tekst + Chr(13) + Chr(13) + Chr(13) + Chr(13) + Chr(13) + Chr(13)
-            s = s + Chr(13) + Chr(13) + Chr(13)
+            s = Chr(27) + "P" + "0;0;0;0;" + IIf(pozycje, "1;0", "0;1") + ";0;0;0;1;0" + "$" + "x" + tekst + vbCr + vbCr + vbCr + vbCr + vbCr + vbCr
+            s = s + vbCr + vbCr + vbCr
             s = s + przecinek_na_kropka(Format(DF_total, "0.00")) + "/" + "0" + "/" + IIf(pozycje, "", "0/")
             s = s + przecinek_na_kropka(Format(DF_total + DF_wplata + DF_reszta, "0.00")) + "/"
             s = s + "0" + "/" + "0" + "/" + "0" + "/" + IIf(pozycje, "0/", "")
@@ -201,7 +201,7 @@ Partial Public Class glowna
         If tryb = 1 Then
             s = Chr(27) + "P" + "1" + "$" + "d" + Chr(27) + "\"
         Else
-            s = Chr(27) + "P" + Mid(tryb, 1, 1) + "$" + "d" + Chr(12) + Trim(napis) + Chr(27) + "\"
+            s = Chr(27) + "P" + Mid(tryb, 1, 1) + "$" + "d" + vbFormFeed + Trim(napis) + Chr(27) + "\"
         End If
         Send_string(s)
     End Function

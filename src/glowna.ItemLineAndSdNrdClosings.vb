@@ -158,7 +158,7 @@ Partial Public Class glowna
 
             ' POSNET frame: STX, tab-separated fields, then "#", checksum and ETX. The price is
             ' sent in hundredths, e.g. 12.34 becomes "1234".
-            s2 = Chr(2) + "trline" + Chr(9) + "na" + DF_nazwa + Chr(9) + "vt" + DF_ptu + Chr(9) + "pr" + Format(DF_cena * 100, "0") + Chr(9) + "il" + kropka_na_przecinek(Format(DF_ilosc, "0.000")) + Chr(9) + "#"
+            s2 = Chr(2) + "trline" + vbTab + "na" + DF_nazwa + vbTab + "vt" + DF_ptu + vbTab + "pr" + Format(DF_cena * 100, "0") + vbTab + "il" + kropka_na_przecinek(Format(DF_ilosc, "0.000")) + vbTab + "#"
 
             s2 = s2 + drukarka_fiskalna.Checksum_posnet(s2) + Chr(3)
 
@@ -166,13 +166,13 @@ Partial Public Class glowna
 
         Else
 
-            s2 = Chr(27) + "P" + Convert.ToString(DF_lp) + "$l" + DF_nazwa + Chr(13)
+            s2 = Chr(27) + "P" + Convert.ToString(DF_lp) + "$l" + DF_nazwa + vbCr
 
             ' Whole quantities are sent without decimals, right-aligned in 11 chars. Others use
             ' three or two decimals, depending on WPoluIloscDziesietne.
             s2 = s2 + IIf(DF_ilosc = Convert.ToInt16(DF_ilosc), Space(11 - Len(Convert.ToString(Convert.ToInt16(DF_ilosc)))) & Convert.ToString(Convert.ToInt16(DF_ilosc)), IIf(param.Read("Strona1", "WPoluIloscDziesietne", "") = "3", Space(11 - Len(format_liczby(Format(DF_ilosc, "0.000")))) + format_liczby(Format(DF_ilosc, "0.000")), Space(11 - Len(format_liczby(Format(DF_ilosc, "0.00")))) + format_liczby(Format(DF_ilosc, "0.00"))))
 
-            s2 = s2 + Chr(13) + DF_ptu + "/"
+            s2 = s2 + vbCr + DF_ptu + "/"
             ' The unit price is right-aligned in a 10-char field.
             s2 = s2 + Space(10 - Len(format_liczby(Format(DF_cena, "0.00")))) + format_liczby(Format(DF_cena, "0.00")) + "/"
             s2 = s2 + format_liczby(Format(DF_brutto, "0.00")) + "/"
@@ -200,7 +200,7 @@ Partial Public Class glowna
         kasjer = userid
 
         s = Chr(27) + "P0;3;0;0;3;0;0;1;0;0;1;0" + "$y"
-        s = s & Trim(M_nr_kasy) & Chr(13) + kasjer + Chr(13) & RTrim(Z1) & "-" & LTrim(Z2) & Chr(13)
+        s = s & Trim(M_nr_kasy) & vbCr + kasjer + vbCr & RTrim(Z1) & "-" & LTrim(Z2) & vbCr
 
         ' The amount sent is after discount, e.g. 100.00 - 5.00 gives "95.00".
         s = s & Trim(przecinek_na_kropka(Format(DF_total - DF_rabat, "0.00"))) & "/"
@@ -237,9 +237,9 @@ Partial Public Class glowna
         End If
         ' When POSNET.DLL or POSNET.TXT exists, the document number is left empty. The following
         ' CR still keeps the field order.
-        s = s + Trim(M_nr_kasy) + Chr(13) + kasjer + Chr(13) + IIf(File.Exists("POSNET.DLL") Or File.Exists("POSNET.TXT"), "", RTrim(Z1) & "-" & LTrim(Z2)) + Chr(13)
+        s = s + Trim(M_nr_kasy) + vbCr + kasjer + vbCr + IIf(File.Exists("POSNET.DLL") Or File.Exists("POSNET.TXT"), "", RTrim(Z1) & "-" & LTrim(Z2)) + vbCr
         ' Any Z3 other than "G" adds a "platnicza" line and a different field layout below.
-        s = s + IIf(Z3 = "G", "", "platnicza" & Chr(13))
+        s = s + IIf(Z3 = "G", "", "platnicza" & vbCr)
         s = s & Trim(przecinek_na_kropka(Format(DF_total - DF_rabat, "0.00"))) & "/"
         s = s & "0" & "/"
         s = s & Trim(przecinek_na_kropka(Format(0, "0.00"))) & "/"

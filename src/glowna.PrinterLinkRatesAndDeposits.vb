@@ -256,7 +256,7 @@ Partial Public Class glowna
 
         s = ""
         ' Payment and total follow the CR as "wplata/total/". Both use two decimals.
-        s = Chr(27) + "P1;0$e1A" + Chr(13)
+        s = Chr(27) + "P1;0$e1A" + vbCr
         s = s + przecinek_na_kropka(Format(M_wplata, "0.00")) + "/" + przecinek_na_kropka(Format(M_total, "0.00")) + "/"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
@@ -273,7 +273,7 @@ Partial Public Class glowna
             ' Kaucja_PM never sends it.
             If byl_towar Then
                 s = ""
-                s = Chr(27) + "P0$h83" + Chr(13) + Chr(27) + "\"
+                s = Chr(27) + "P0$h83" + vbCr + Chr(27) + "\"
                 Send_string(s)
             End If
 

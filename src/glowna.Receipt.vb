@@ -53,31 +53,31 @@ Partial Public Class glowna
 
         '------------------wystawiania Paragonu-----------------------
         'Otwarcie paragonu; rejestracja sprzedaży; zakończenie paragonu
-        s = Chr(2) + "trinit" + Chr(9) + "bm0" + Chr(9) + "#"
+        s = Chr(2) + "trinit" + vbTab + "bm0" + vbTab + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
         'nb-nr paragonu
         'na-nazwa sklepu
         'ni-numer nip
         'pd-data wystawienia
         'pt-rodzaj płatności (np.Gotowka)
-        s = Chr(2) + "trfvinit" + Chr(9) + "nb654654" + Chr(9) + "naSKLEP" + Chr(9) + "ni7341001001" + Chr(9) + "pd01.01.2014" + Chr(9) + "ptGotowka" + Chr(9) + "#"
+        s = Chr(2) + "trfvinit" + vbTab + "nb654654" + vbTab + "naSKLEP" + vbTab + "ni7341001001" + vbTab + "pd01.01.2014" + vbTab + "ptGotowka" + vbTab + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
         Send_string(s)
         'na-nazwa
         'vt(1..17)-VAT
         'pr-cena w groszach
         'il-ilość w groszach => w SI do trzech miejsc po przecinku
-        s = Chr(2) + "trline" + Chr(9) + "naMaslo 82%" + Chr(9) + "vt1" + Chr(9) + "pr900" + Chr(9) + "il1,000" + Chr(9) + "#"
+        s = Chr(2) + "trline" + vbTab + "naMaslo 82%" + vbTab + "vt1" + vbTab + "pr900" + vbTab + "il1,000" + vbTab + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
         Send_string(s)
         'ty-typ płatności;
         'wa-wartość w groszach; musi sie zgadzac z wartoscia paragonu
         'do wydać gotówką - rozpoczęcie transakcji reszta
-        s = Chr(2) + "trpayment" + Chr(9) + "ty0" + Chr(9) + "wa900" + Chr(9) + "re0" + Chr(9) + "#"
+        s = Chr(2) + "trpayment" + vbTab + "ty0" + vbTab + "wa900" + vbTab + "re0" + vbTab + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
         Send_string(s)
 
-        s = Chr(2) + "trend" + Chr(9) + "to900" + Chr(9) + "#"
+        s = Chr(2) + "trend" + vbTab + "to900" + vbTab + "#"
         s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
         Send_string(s)
 
