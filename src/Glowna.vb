@@ -102,8 +102,6 @@ Partial Public Class glowna
 
             End If
 
-        Finally
-
         End Try
         ' After a failed Open the state stays Closed, so no commands run on a dead connection.
         If conn.State <> ConnectionState.Closed Then

@@ -16,10 +16,8 @@ Partial Public Class glowna
         Dim D_nazwa, D_reszta, firma_nazwa As String
         D_nazwa = ComboBox1.Text
         D_reszta = TextBox0.Text
-        Dim userid = Me.userid
 
         firma_nazwa = Me.firma_nazwa
-        Dim sciezka As FileInfo
 
         ' When the connection is closed, the name stored on the form is used instead of the
         ' database value. The DORSAREN/DALRINEX check further down depends on this name.
@@ -65,7 +63,6 @@ Partial Public Class glowna
             ' After the receipt ends, a separate line is printed with the ComboBox1 text and the
             ' TextBox0 text joined by "-".
             If File.Exists("sd_nrd.dll") = True Or File.Exists("sd_nrd.txt") = True Then
-                sciezka = New FileInfo("sd_nrd.dll")
                 s = Chr(2) + "trftrln" + vbTab + "id" + "0" + vbTab + "na" + Trim(D_nazwa) + "-" + Trim(D_reszta) + vbTab + "#"
                 s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
                 Send_string(s)
@@ -80,11 +77,9 @@ Partial Public Class glowna
             s = s + drukarka_fiskalna.Checksum_posnet(s) + Chr(3)
             Send_string(s)
         Else
-            Dim info, info2 As FileInfo
             ' These branches hand off to ppzatwierdz or zzzatwierdz and return. With posnet files
             ' present and ComboBox2 "C", the code falls through to this protocol instead.
             If Not (nalezy("[FISK]", opis.ToUpper)) And (File.Exists("sd_nrd.dll") Or File.Exists("sd_nrd.txt")) Then
-                info = New FileInfo("sd_nrd.dll")
                 If File.Exists("posnet.dll") Or File.Exists("posnet.txt") Then
                     If ComboBox2.Text <> "C" Then
                         ppzatwierdz(DF_wplata, DF_total, 0)
@@ -98,7 +93,6 @@ Partial Public Class glowna
             If (nalezy("DORSAREN", firma_nazwa.ToUpper) Or nalezy("DALRINEX", firma_nazwa.ToUpper)) Then
                 s = Chr(27) + "P" + "1" + ";" + "0" + "$" + "e" + "0" + "1" + "A" + vbCr
             ElseIf File.Exists("sd_nrd.dll") = True Or File.Exists("sd_nrd.txt") = True Then
-                info2 = New FileInfo("sd_nrd.dll")
                 tekst = RTrim(D_nazwa) + LTrim(D_reszta)
                 dlugosc = Len(RTrim(D_nazwa) + LTrim(D_reszta))
                 ' The header prefix depends on the combined text length. Lengths 1–6 are prefixed
@@ -151,10 +145,8 @@ Partial Public Class glowna
         Dim tekst As String = ""
         Dim pozycje As Boolean
         Dim D_nazwa, D_reszta As String
-        Dim dlugosc As Short = 0
         D_nazwa = ComboBox1.Text
         D_reszta = TextBox0.Text
-        Dim userid = Me.userid
         tekst = RTrim(D_nazwa) + LTrim(D_reszta)
         pozycje = True
         If ComboBox2.Text <> "G" Then
@@ -191,7 +183,6 @@ Partial Public Class glowna
     ''' dropped, and only the first character of tryb selects the mode.
     ''' </summary>
     Public Function Wyswietl(ByVal tryb, ByVal napis)
-        s = ""
         If Len(tryb) > 0 And Len(napis) > 0 Then
         Else
             napis = ""
@@ -206,20 +197,17 @@ Partial Public Class glowna
         Send_string(s)
     End Function
     Public Function Anuluj_Par()
-        s = ""
         s = Chr(27) + "P" + "0" + "$" + "e"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
     End Function
     Public Function Bledy(ByVal par)
-        s = ""
         ' Only the first character of par is sent.
         s = Chr(27) + "P" + Mid(par, 1, 1) + "#" + "e"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
     End Function
     Public Function Status()
-        s = ""
         ' A single ENQ byte is sent, with no frame or checksum.
         s = Chr(5)
         Send_string(s)

@@ -7,7 +7,7 @@ Partial Public Class glowna
     ''' POSNET printers get an STX...#checksum ETX frame. Other printers get ESC P...checksum ESC \.
     ''' </summary>
     Public Function Header(ByVal par)
-        Dim zwrot0, zwrot1, zwrot2, zwrot9, forma_plat, imie, nazwisko_klienta, adres0, adres1, termin, c, d As String
+        Dim zwrot0, zwrot1, zwrot2, zwrot9, forma_plat, imie, nazwisko_klienta, adres1, termin, c, d As String
         s = ""
         zwrot0 = ComboBox1.Text
         termin = TextBox0.Text
@@ -44,7 +44,6 @@ Partial Public Class glowna
             Exit Function
         End If
         If nalezy("[FISK]", opis.ToUpper) And (param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "") = "POSNET") Then
-            adres0 = ""
             forma_plat = "GOTÓWKA"
 
             Select Case ComboBox2.Text

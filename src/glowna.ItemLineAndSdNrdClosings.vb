@@ -13,7 +13,6 @@ Partial Public Class glowna
     Public Function DF_wiersz(ByVal DF_lp, ByVal DF_nazwa, ByVal DF_ilosc, ByVal DF_ptu, ByVal DF_cena, ByVal DF_brutto)
 
         Dim s2 As String = " "
-        Dim s3 As String = " "
         Dim s4 As String = "" 'string.empty ; problem z compatible
 
         Dim x As String = " "
@@ -190,13 +189,9 @@ Partial Public Class glowna
         ' A new port object is built on every call, at 9600 baud, 8 data bits, no parity and one
         ' stop bit.
         port = New SerialPort(comport, 9600, Parity.None, 8, StopBits.One)
-        Dim nazwa As String = ""
-        Dim PTU As Int16 = 0
-        Dim termin As String
         Dim kasjer As String
         Dim Z1 As String = ComboBox1.Text
         Dim Z2 As String = TextBox0.Text
-        Dim Z3 As String = ComboBox2.Text
         kasjer = userid
 
         s = Chr(27) + "P0;3;0;0;3;0;0;1;0;0;1;0" + "$y"
@@ -222,9 +217,6 @@ Partial Public Class glowna
 
     Public Function zzzatwierdz(ByVal DF_wplata, ByVal DF_total, ByVal DF_rabat)
 
-        Dim nazwa As String = ""
-        Dim PTU As Int16 = 0
-        Dim termin As String
         Dim kasjer As String
         Dim Z1 As String = ComboBox1.Text
         Dim Z2 As String = TextBox0.Text

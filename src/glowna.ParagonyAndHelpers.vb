@@ -39,7 +39,6 @@ Partial Public Class glowna
             Dim s_m As String
             Dim rd As String
             Dim nrd As String
-            Dim r As String
 
             'liczy pliki
             liczba_plikow = di.GetFiles("*.*").Length
@@ -59,7 +58,6 @@ Partial Public Class glowna
             n9 = ""
             n = ""
             wydr = ""
-            r = ""
             nrd = ""
             rd = ""
             Dim i As Integer

@@ -10,7 +10,6 @@ Partial Public Class glowna
     ''' </summary>
     Public Function DF_ENQ()
         Dim stream As System.Net.Sockets.NetworkStream
-        s = ""
         s = Chr(5) 'ENQ
         Dim nazwa_drukarki As String = param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "")
         If nalezy("W", nazwa_drukarki) Or nalezy("Q", nazwa_drukarki) Then
@@ -196,7 +195,6 @@ Partial Public Class glowna
     ''' </summary>
     Public Function Kaucja_wydana(ByVal M_kwota)
 
-        s = ""
         s = Chr(27) + "P10$d" + przecinek_na_kropka(LTrim(Format((-M_kwota), "0.00"))) + "/"
         ' The checksum covers everything before the ESC "\" terminator, so it must be appended
         ' before that terminator.
@@ -211,7 +209,6 @@ Partial Public Class glowna
 
     Public Function Kaucja_wydana_pm(ByVal M_kwota, ByVal M_total)
 
-        s = ""
         s = Chr(27) + "P10$d" + przecinek_na_kropka(LTrim(Format((-M_kwota), "0.00"))) + "/"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
@@ -227,7 +224,6 @@ Partial Public Class glowna
     End Function
 
     Public Function Kaucja_pobrana(ByVal M_kwotaDF)
-        s = ""
         s = Chr(27) + "P6$d" + przecinek_na_kropka(LTrim(Format(M_kwotaDF, "0.00"))) + "/"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
@@ -237,7 +233,6 @@ Partial Public Class glowna
 
     End Function
     Public Function Kaucja_pobrana_pm(ByVal M_kwotaDF, ByVal M_total)
-        s = ""
         s = Chr(27) + "P6$d" + przecinek_na_kropka(LTrim(Format(M_kwotaDF, "0.00"))) + "/"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
@@ -254,7 +249,6 @@ Partial Public Class glowna
 
     Public Function Zatwierdz_kaucje(ByVal M_wplata, ByVal M_total)
 
-        s = ""
         ' Payment and total follow the CR as "wplata/total/". Both use two decimals.
         s = Chr(27) + "P1;0$e1A" + vbCr
         s = s + przecinek_na_kropka(Format(M_wplata, "0.00")) + "/" + przecinek_na_kropka(Format(M_total, "0.00")) + "/"
@@ -272,7 +266,6 @@ Partial Public Class glowna
             ' When goods were on the receipt, this extra command goes out before the deposit line.
             ' Kaucja_PM never sends it.
             If byl_towar Then
-                s = ""
                 s = Chr(27) + "P0$h83" + vbCr + Chr(27) + "\"
                 Send_string(s)
             End If

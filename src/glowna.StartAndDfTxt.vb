@@ -200,10 +200,6 @@ Partial Public Class glowna
                 drukarka_fiskalna.fiskalna_ip = param.Read(("Rozne"), " fiskalna_ip", "")
                 drukarka_fiskalna.fiskalna_port = param.Read(("Rozne"), " fiskalna_port", "")
 
-
-                drukarka_fiskalna.fiskalna_ip = param.Read(("Rozne"), " fiskalna_ip", "") 'zmienna z ini
-                drukarka_fiskalna.fiskalna_port = param.Read(("Rozne"), " fiskalna_port", "") 'zmienna z ini
-
                 Label4.Text = "df_txt"
                 If Len(drukarka_fiskalna.fiskalna_ip) > 0 And Len(drukarka_fiskalna.fiskalna_port) > 0 Then
                     Label8.Text = drukarka_fiskalna.fiskalna_ip
@@ -275,7 +271,6 @@ Partial Public Class glowna
             Dim nazwa_tmp As String = ""
             Dim typ As String = ""
             Dim tnet_klucz As String = ""
-            Dim dataa As String = ""
 
 
             '*****************************
