@@ -110,14 +110,14 @@ Partial Public Class glowna
                     If Len(Me.TextBox11.Text) > 9 And IO.File.Exists("SD_NIP.TXT") Then
                         s = Chr(27) & "P0;1;0;1$hKASA: " & M_nr_kasy & vbCr & Mid(dopuszczalne_znaki(Me.TextBox11.Text, "0123456789-"), 1, 13) & vbCr
                     Else
-                        s = Chr(27) & "P0;1$hKASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(Convert.ToString(par), 1, 1) & Space(2) & Mid((fiskalna_utf(nazwisko) + Space(17)), 1, 17) & vbCr
+                        s = Chr(27) & "P0;1$hKASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(par, 1, 1) & Space(2) & Mid(fiskalna_utf(nazwisko) + Space(17), 1, 17) & vbCr
                     End If
                 End If
-                If Len(c) > 0 And Len(d) > 0 Then s = Chr(27) & "P0;3$h" & c & vbCr & d & vbCr & "KASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(Convert.ToString(par), 1, 1) & Space(2) & Mid((fiskalna_utf(nazwisko) + Space(17)), 1, 17) & vbCr
-                If Len(c) > 0 And Len(d) < 1 Then s = Chr(27) & "P0;2$h" & c & vbCr & "KASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(Convert.ToString(par), 1, 1) & Space(2) & Mid((fiskalna_utf(nazwisko) + Space(17)), 1, 17) & vbCr
+                If Len(c) > 0 And Len(d) > 0 Then s = Chr(27) & "P0;3$h" & c & vbCr & d & vbCr & "KASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(par, 1, 1) & Space(2) & Mid(fiskalna_utf(nazwisko) + Space(17), 1, 17) & vbCr
+                If Len(c) > 0 And Len(d) < 1 Then s = Chr(27) & "P0;2$h" & c & vbCr & "KASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(par, 1, 1) & Space(2) & Mid(fiskalna_utf(nazwisko) + Space(17), 1, 17) & vbCr
                 ' A blank line fills the second slot, so the count stays at 3 when only the second
                 ' promotional line is set.
-                If Len(c) < 1 And Len(d) > 0 Then s = Chr(27) & "P0;3$h" & d & vbCr & " " & vbCr & "KASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(Convert.ToString(par), 1, 1) & Space(2) & Mid((fiskalna_utf(nazwisko) + Space(17)), 1, 17) & vbCr
+                If Len(c) < 1 And Len(d) > 0 Then s = Chr(27) & "P0;3$h" & d & vbCr & " " & vbCr & "KASA: " & M_nr_kasy & " " & zwrot1 & zwrot2 & "-" & Mid(par, 1, 1) & Space(2) & Mid(fiskalna_utf(nazwisko) + Space(17), 1, 17) & vbCr
             End If
 
             ' With [FISK] this invoice header replaces whatever s was built above.
@@ -184,7 +184,7 @@ Partial Public Class glowna
         Dim j As Int16 = 0
         Dim s1 As String = ""
         Dim t As String = ""
-        For j = 1 To (Len(ccc))
+        For j = 1 To Len(ccc)
             t = Mid(ccc, j, 1)
             Select Case t
                 Case "Ą" : t = "A"
@@ -225,12 +225,12 @@ Partial Public Class glowna
             ' Only printer names with "W" are cut to 26. Other long names are returned uncut.
             If nalezy("W", param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "")) Then
                 fiskalna_utf = LTrim(fiskalna_utf)
-                fiskalna_utf = Mid((fiskalna_utf), 1, 26)
+                fiskalna_utf = Mid(fiskalna_utf, 1, 26)
             Else
-                fiskalna_utf = (s1)
+                fiskalna_utf = s1
             End If
         Else
-            fiskalna_utf = (s1) & Space(26 - Len(s1))
+            fiskalna_utf = s1 & Space(26 - Len(s1))
         End If
 
     End Function

@@ -71,7 +71,7 @@ Partial Public Class glowna
                     s0 = Mid(s0, 1, 20) + " " + DF_ptu
                 End If
                 If JakWysylacDoDrukarki = "3" Then
-                    Dim j As String = Convert.ToString(ptu_to_int(DF_ptu))
+                    Dim j As String = ptu_to_int(DF_ptu)
                     ' Same rule at width 22: "[1] " plus 18 chars of the name.
                     s0 = "[" & j & "]" & " " & Mid(s0, 1, 19 - Len(j))
                 End If
@@ -85,7 +85,7 @@ Partial Public Class glowna
                     s0 = Mid(s0 & Space(10), 1, 28) + " " + DF_ptu
                 End If
                 If JakWysylacDoDrukarki = "3" Then
-                    Dim j As String = Convert.ToString(ptu_to_int(DF_ptu))
+                    Dim j As String = ptu_to_int(DF_ptu)
                     ' The "[j] " prefix takes 3 + Len(j) chars and the name is cut to 27 - Len(j),
                     ' so the field is always 30 wide.
                     s0 = "[" & j & "]" & " " & Mid(s0 & Space(10), 1, 27 - Len(j))
@@ -103,7 +103,7 @@ Partial Public Class glowna
                 s0 = Mid(s0 & Space(30), 1, 28) + " " + DF_ptu
             End If
             If JakWysylacDoDrukarki = "3" Then
-                Dim j As String = Convert.ToString(ptu_to_int(DF_ptu))
+                Dim j As String = ptu_to_int(DF_ptu)
                 s0 = "[" & j & "]" & " " & Mid(s0 & Space(30), 1, 27 - Len(j))
             End If
         End If
@@ -208,7 +208,7 @@ Partial Public Class glowna
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
 
         Send_string(s)
-        s = (Chr(27) & "P28;0" & "$z")
+        s = Chr(27) & "P28;0" & "$z"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
 
@@ -220,7 +220,7 @@ Partial Public Class glowna
         Dim kasjer As String
         Dim Z1 As String = ComboBox1.Text
         Dim Z2 As String = TextBox0.Text
-        Dim Z3 As String = ComboBox2.Text()
+        Dim Z3 As String = ComboBox2.Text
         kasjer = userid
         If Z3 = "G" Then
             s = Chr(27) + "P0;0;1;0;3;0;0;1;0;1;1;0;" + "$y"

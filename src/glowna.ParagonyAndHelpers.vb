@@ -167,8 +167,7 @@ Partial Public Class glowna
 
                     TextBox19.Text = Trim(Mid(I1, 1, 14))
 
-                    Dim k As String = "0"
-                    k = Trim(Mid(I1, 15, 14))
+                    Dim k As String = Trim(Mid(I1, 15, 14))
                     If IsNumeric(k) = True Then
                         M_wplaca = Convert.ToDouble(k)
                     End If
@@ -317,7 +316,7 @@ Partial Public Class glowna
         Try
             If Me.InvokeRequired Then
                 Dim d As New UpdateStatusCallback(AddressOf UpdateStatus)
-                Me.Invoke(d, New Object() {(progress), status})
+                Me.Invoke(d, New Object() {progress, status})
             Else
                 UpdateStatusDelegate(progress, status)
             End If
@@ -395,18 +394,14 @@ Partial Public Class glowna
     ''' Turns dd.mm.yyyy into yyyy-mm-dd, e.g. "05.03.2024" becomes "2024-03-05".
     ''' </summary>
     Public Function txt_to_date(txt)
-        Dim N As String = ""
-        N = Mid(txt, 7, 4) & "-" & Mid(txt, 4, 2) & "-" & Mid(txt, 1, 2)
-        Return N
+        Return Mid(txt, 7, 4) & "-" & Mid(txt, 4, 2) & "-" & Mid(txt, 1, 2)
     End Function
 
     ''' <summary>
     ''' Turns dd.mm.yyyy into mm/dd/yyyy, e.g. "05.03.2024" becomes "03/05/2024".
     ''' </summary>
     Public Function txt_to_date2(txt)
-        Dim N As String = ""
-        N = Mid(txt, 4, 2) & "/" & Mid(txt, 1, 2) & "/" & Mid(txt, 7, 4)
-        Return N
+        Return Mid(txt, 4, 2) & "/" & Mid(txt, 1, 2) & "/" & Mid(txt, 7, 4)
     End Function
 
 

@@ -195,7 +195,7 @@ Partial Public Class glowna
     ''' </summary>
     Public Function Kaucja_wydana(ByVal M_kwota)
 
-        s = Chr(27) + "P10$d" + przecinek_na_kropka(LTrim(Format((-M_kwota), "0.00"))) + "/"
+        s = Chr(27) + "P10$d" + przecinek_na_kropka(LTrim(Format(-M_kwota, "0.00"))) + "/"
         ' The checksum covers everything before the ESC "\" terminator, so it must be appended
         ' before that terminator.
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
@@ -209,7 +209,7 @@ Partial Public Class glowna
 
     Public Function Kaucja_wydana_pm(ByVal M_kwota, ByVal M_total)
 
-        s = Chr(27) + "P10$d" + przecinek_na_kropka(LTrim(Format((-M_kwota), "0.00"))) + "/"
+        s = Chr(27) + "P10$d" + przecinek_na_kropka(LTrim(Format(-M_kwota, "0.00"))) + "/"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
         ' Change is sent only when the payment covers deposit plus total. Otherwise 0 is passed.

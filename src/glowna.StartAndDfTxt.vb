@@ -135,17 +135,17 @@ Partial Public Class glowna
                 ToolStripLabel1.Text = firma_nazwa
 
                 ' These key names begin with a space, and they are looked up exactly as written.
-                drukarka_fiskalna.fiskalna_ip = param.Read(("Rozne"), " fiskalna_ip", "")
-                drukarka_fiskalna.fiskalna_port = param.Read(("Rozne"), " fiskalna_port", "")
+                drukarka_fiskalna.fiskalna_ip = param.Read("Rozne", " fiskalna_ip", "")
+                drukarka_fiskalna.fiskalna_port = param.Read("Rozne", " fiskalna_port", "")
                 Label4.Text = "paragony"
                 ' The IP address is shown only when both the IP and the port are set. Otherwise
                 ' the COM port setting is shown.
                 If Len(drukarka_fiskalna.fiskalna_ip) > 0 And Len(drukarka_fiskalna.fiskalna_port) > 0 Then
                     Label8.Text = drukarka_fiskalna.fiskalna_ip
                 Else
-                    Label8.Text = param.Read(("Rozne"), "Comport", "")
+                    Label8.Text = param.Read("Rozne", "Comport", "")
                 End If
-                Label7.Text = param.Read(("Strona2"), "JakaJestNazwaDrukarkiFiskalnej", "")
+                Label7.Text = param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "")
                 Label10.Text = "bezczynny"
                 Me.WindowState = FormWindowState.Minimized
 
@@ -197,16 +197,16 @@ Partial Public Class glowna
                 ToolStripLabel1.Text = firma_nazwa
 
 
-                drukarka_fiskalna.fiskalna_ip = param.Read(("Rozne"), " fiskalna_ip", "")
-                drukarka_fiskalna.fiskalna_port = param.Read(("Rozne"), " fiskalna_port", "")
+                drukarka_fiskalna.fiskalna_ip = param.Read("Rozne", " fiskalna_ip", "")
+                drukarka_fiskalna.fiskalna_port = param.Read("Rozne", " fiskalna_port", "")
 
                 Label4.Text = "df_txt"
                 If Len(drukarka_fiskalna.fiskalna_ip) > 0 And Len(drukarka_fiskalna.fiskalna_port) > 0 Then
                     Label8.Text = drukarka_fiskalna.fiskalna_ip
                 Else
-                    Label8.Text = param.Read(("Rozne"), "Comport", "")
+                    Label8.Text = param.Read("Rozne", "Comport", "")
                 End If
-                Label7.Text = param.Read(("Strona2"), "JakaJestNazwaDrukarkiFiskalnej", "")
+                Label7.Text = param.Read("Strona2", "JakaJestNazwaDrukarkiFiskalnej", "")
 
                 Label10.Text = "bezczynny"
                 Me.WindowState = FormWindowState.Minimized
@@ -356,7 +356,7 @@ Partial Public Class glowna
                             tnet_tmp = Trim(Mid(datatmp1, 36, 4))
                             JPK_temp = Trim(Mid(datatmp1, 50, 1))
                             kod13_tmp = Trim(Mid(datatmp1, 52, 8))
-                            nazwa1_tmp = Trim(Mid(datatmp1, 61, 30)).ToString
+                            nazwa1_tmp = Trim(Mid(datatmp1, 61, 30))
                             typ = Trim(Mid(datatmp1, 96, 2))
                             cena_brutto_tmp = kropka_na_przecinek(Trim(Mid(datatmp1, 99, 14)))
                             cena_netto_tmp = kropka_na_przecinek(Trim(Mid(datatmp1, 114, 12)))
@@ -399,8 +399,7 @@ Partial Public Class glowna
 
                     TextBox19.Text = kropka_na_przecinek(Trim(Mid(datatmp1, 2, 14)))
 
-                    Dim t3_wpl As String = "0"
-                    t3_wpl = kropka_na_przecinek(Trim(Mid(datatmp1, 17, 14)))
+                    Dim t3_wpl As String = kropka_na_przecinek(Trim(Mid(datatmp1, 17, 14)))
                     ' A blank or non-numeric payment field leaves M_wplaca at the 0 set when the
                     ' file was picked up.
                     If IsNumeric(t3_wpl) Then
