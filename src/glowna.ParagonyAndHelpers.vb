@@ -72,7 +72,7 @@ Partial Public Class glowna
                     Me.DataGridView1.RowCount = 1
                     ' The payment is reset for each file so one receipt's amount never carries
                     ' into the next.
-                    M_wplaca = 0 'ustalam ze wplata jest zerowa
+                    M_wplata = 0 'ustalam ze wplata jest zerowa
                     Dim I1 As String = "" 'zmienna w ktorej przechowuje linie czytana z pliku
 
 
@@ -169,7 +169,7 @@ Partial Public Class glowna
 
                     Dim k As String = Trim(Mid(I1, 15, 14))
                     If IsNumeric(k) = True Then
-                        M_wplaca = Convert.ToDouble(k)
+                        M_wplata = Convert.ToDouble(k)
                     End If
 
                     ' The database lookup runs only when at least one record line was read.

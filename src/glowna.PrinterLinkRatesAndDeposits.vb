@@ -213,10 +213,10 @@ Partial Public Class glowna
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
         ' Change is sent only when the payment covers deposit plus total. Otherwise 0 is passed.
-        If M_wplaca <= 0 Or M_wplaca < M_kwota + M_total Then
+        If M_wplata <= 0 Or M_wplata < M_kwota + M_total Then
             zatwierdz_kaucje_delioe(M_kwota, M_total, 0)
         Else
-            zatwierdz_kaucje_delioe(M_kwota, M_total, M_wplaca - M_total - M_kwota)
+            zatwierdz_kaucje_delioe(M_kwota, M_total, M_wplata - M_total - M_kwota)
         End If
         s = DF_ENQ()
         Bledy(0)
@@ -236,11 +236,11 @@ Partial Public Class glowna
         s = Chr(27) + "P6$d" + przecinek_na_kropka(LTrim(Format(M_kwotaDF, "0.00"))) + "/"
         s = s + drukarka_fiskalna.Checksum(s) + Chr(27) + "\"
         Send_string(s)
-        ' Example: M_wplaca 50, M_total 30, M_kwotaDF 5 gives change 15. M_wplaca 30 gives 0.
-        If M_wplaca <= 0 Or M_wplaca < M_kwotaDF + M_total Then
+        ' Example: M_wplata 50, M_total 30, M_kwotaDF 5 gives change 15. M_wplata 30 gives 0.
+        If M_wplata <= 0 Or M_wplata < M_kwotaDF + M_total Then
             zatwierdz_kaucje_delioe(M_kwotaDF, M_total, 0)
         Else
-            zatwierdz_kaucje_delioe(M_kwotaDF, M_total, M_wplaca - M_total - M_kwotaDF)
+            zatwierdz_kaucje_delioe(M_kwotaDF, M_total, M_wplata - M_total - M_kwotaDF)
         End If
         s = DF_ENQ()
         Bledy(0)

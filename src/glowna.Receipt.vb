@@ -35,7 +35,7 @@ Partial Public Class glowna
 
     ''' <summary>
     ''' Prints the document held on the form: the header, one line per grid row, then the closing and
-    ''' the payment of M_wplaca against the sum of the line values.
+    ''' the payment of M_wplata against the sum of the line values.
     ''' </summary>
     Function Zalatw_paragon()
         Dim suma As Double = 0
@@ -46,7 +46,7 @@ Partial Public Class glowna
             DF_wiersz(r + 1, wiersz.Cells(2).Value, Convert.ToDouble(wiersz.Cells(3).Value), Fun_ptu(wiersz.Cells("podatek0").Value), Convert.ToDouble(wiersz.Cells(4).Value), wartosc)
             suma = suma + wartosc
         Next
-        zatwierdz(M_wplaca, suma)
+        zatwierdz(M_wplata, suma)
     End Function
 
     Function Zalatw_paragon_posnet()

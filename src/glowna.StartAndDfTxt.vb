@@ -6,7 +6,7 @@ Partial Public Class glowna
     ''' <summary>
     ''' This is the payment amount from the trailer line. It is reset to 0 for every file.
     ''' </summary>
-    Private M_wplaca As Double
+    Private M_wplata As Double
     Public opis As String
     ''' <summary>
     ''' The polling loop reads this at the top of every pass. Setting it stops the loop after the
@@ -298,7 +298,7 @@ Partial Public Class glowna
                     ' never carry into the next.
                     Me.DataGridView1.Rows.Clear()
                     Me.DataGridView1.RowCount = 1
-                    M_wplaca = 0
+                    M_wplata = 0
                     Dim datatmp1 As String = ""
                     poczatek = 0
                     ' The source file is moved to arch before it is parsed, so the next pass does
@@ -400,10 +400,10 @@ Partial Public Class glowna
                     TextBox19.Text = kropka_na_przecinek(Trim(Mid(datatmp1, 2, 14)))
 
                     Dim t3_wpl As String = kropka_na_przecinek(Trim(Mid(datatmp1, 17, 14)))
-                    ' A blank or non-numeric payment field leaves M_wplaca at the 0 set when the
+                    ' A blank or non-numeric payment field leaves M_wplata at the 0 set when the
                     ' file was picked up.
                     If IsNumeric(t3_wpl) Then
-                        M_wplaca = Convert.ToDouble(t3_wpl)
+                        M_wplata = Convert.ToDouble(t3_wpl)
                     End If
 
                     ' The database lookup runs only when the receipt has at least one item line
