@@ -291,8 +291,8 @@ Partial Public Class glowna
             Dim uodb_tmp = ""
 
             If ilosc_plikow > 0 Then
-                For Each dra1 As IO.FileInfo In di.GetFiles("*.*")
-                    nazwaplikuodczyt = dra1.Name
+                For Each fi1 As IO.FileInfo In di.GetFiles("*.*")
+                    nazwaplikuodczyt = fi1.Name
                     FileInUse(di.ToString & "\" & nazwaplikuodczyt, 10)
                     ' The grid and the payment are reset for every file, so one receipt's items
                     ' never carry into the next.
