@@ -7,7 +7,7 @@ Partial Public Class glowna
 
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents Label2 As System.Windows.Forms.Label
-    Friend WithEvents ZAmknijToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ZamknijToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents DataGridView1 As System.Windows.Forms.DataGridView
     Friend WithEvents TextBox19 As System.Windows.Forms.TextBox
     Friend WithEvents ComboBox1 As System.Windows.Forms.ComboBox
@@ -132,7 +132,7 @@ Partial Public Class glowna
     End Sub
 
 
-    Private Sub zamknijToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ZAmknijToolStripMenuItem.Click
+    Private Sub ZamknijToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ZamknijToolStripMenuItem.Click
         Close()
     End Sub
 

@@ -19,7 +19,7 @@ Partial Class glowna
         Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
         Me.ContextMenuStrip1 = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.UruchomToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem("Uruchom")
-        Me.ZAmknijToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem("Zamknij")
+        Me.ZamknijToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem("Zamknij")
         Me.BackgroundWorker1 = New System.ComponentModel.BackgroundWorker()
         Me.ToolStrip1 = New System.Windows.Forms.ToolStrip()
         Me.ToolStripLabel1 = New System.Windows.Forms.ToolStripLabel()
@@ -74,9 +74,9 @@ Partial Class glowna
         '
         Me.Timer1.Interval = 1000
         Me.Timer1.Enabled = True
-        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.UruchomToolStripMenuItem, Me.ZAmknijToolStripMenuItem})
+        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.UruchomToolStripMenuItem, Me.ZamknijToolStripMenuItem})
         Me.UruchomToolStripMenuItem.Name = "UruchomToolStripMenuItem"
-        Me.ZAmknijToolStripMenuItem.Name = "ZAmknijToolStripMenuItem"
+        Me.ZamknijToolStripMenuItem.Name = "ZamknijToolStripMenuItem"
         Me.ToolStrip1.Items.Add(Me.ToolStripLabel1)
         Me.ToolStrip1.Name = "ToolStrip1"
         Me.ToolStripLabel1.Name = "ToolStripLabel1"
