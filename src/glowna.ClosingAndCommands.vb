@@ -2,8 +2,6 @@ Imports System
 Imports System.IO
 Imports System.IO.Ports
 Imports MySql.Data.MySqlClient
-
-Imports System.Drawing.Printing
 Partial Public Class glowna
     ''' <summary>
     ''' Closes the receipt. The printer protocol comes from the JakaJestNazwaDrukarkiFiskalnej
